@@ -45,7 +45,11 @@ Module GNSAsyncSocketListener
         SyncLock g_remotes
             ' CloseOWC may already have closed this connection.
             If Not state.sockLoaded Then Return
-            bytesRead = state.workSocket.EndReceive(ar)
+            Try
+                bytesRead = state.workSocket.EndReceive(ar)
+            Catch ex As SocketException
+                ' the remote reset the connection: bytesRead stays 0
+            End Try
         End SyncLock
         If bytesRead = 0 Then
             ' the remote closed the connection
