@@ -204,6 +204,7 @@ DEFV:
         itt = 1
         For i = 1 To Len(str_Renamed)
             If (Mid(str_Renamed, i, 1) = ".") Then
+                If (ttok = 3) Then Return -1
                 tok(ttok) = Mid(str_Renamed, itt, i - itt)
                 If (Len(tok(ttok)) < 1) Then Return -1
                 ttok = ttok + 1
