@@ -308,8 +308,8 @@ Public Module Inicio
         '
         ' there is a new message to put on screen
         newMsg = ""
-        ' -1 means no message is waiting. The length 80 matches SharedTXTMsgSize.
-        If (-1 <> CSIpcs.IsTxtMessage(newMsg, 80)) Then
+        ' -1 means no message is waiting.
+        If (-1 <> CSIpcs.IsTxtMessage(newMsg, SharedTXTMsgSize)) Then
             AddToLog("New status message: " + newMsg)
             g_handBox.SetMessage(newMsg)
         End If

@@ -3,7 +3,7 @@ Option Explicit On
 Module minSLP
 
     ''' <summary>
-    ''' Maximum length of one status text read; timer_tick passes the same 80.
+    ''' Maximum length of one status text read; timer_tick passes it.
     ''' </summary>
     Public Const SharedTXTMsgSize = 80
 
