@@ -124,7 +124,7 @@ Public Module Inicio
         g_handBox = New frmHandBox
         trazaFromVB("handbox creados")
         ' The timer belongs to the handbox form, so the form has to be created first.
-        g_timer = g_handBox.timer_Renamed
+        g_timer = g_handBox.timer
 
         trazaFromVB("g_timer creados")
         timer_count = 0

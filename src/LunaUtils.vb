@@ -65,12 +65,12 @@ DEFV:
     ''' <summary>
     ''' Text outside the Short range or non-numeric returns defval. CShort rounds, so "3.7" gives 4.
     ''' </summary>
-    Function LunCInt(ByRef val_Renamed As String, ByRef defval As Short) As Short
+    Function LunCInt(ByRef value As String, ByRef defval As Short) As Short
         On Error GoTo DEFV
-        If Trim(val_Renamed) = "" Then
+        If Trim(value) = "" Then
             Return defval
         Else
-            Return CShort(val_Renamed)
+            Return CShort(value)
         End If
 
 DEFV:
@@ -78,12 +78,12 @@ DEFV:
 
     End Function
 
-    Function LunCLng(ByRef val_Renamed As String, ByRef defval As Integer) As Integer
+    Function LunCLng(ByRef value As String, ByRef defval As Integer) As Integer
         On Error GoTo DEFV
-        If Trim(val_Renamed) = "" Then
+        If Trim(value) = "" Then
             Return defval
         Else
-            Return CInt(val_Renamed)
+            Return CInt(value)
         End If
 
 DEFV:
@@ -96,7 +96,7 @@ DEFV:
     ''' wins. Any other character, including a sign, returns defval. The caller's string is trimmed
     ''' in place.
     ''' </summary>
-    Function LunCDbl(ByRef val_Renamed As String, ByRef defval As Double) As Double
+    Function LunCDbl(ByRef value As String, ByRef defval As Double) As Double
         On Error GoTo DEFV
         Dim digval As String
         Dim retval As Double
@@ -104,14 +104,14 @@ DEFV:
         Dim decp As Short
 
 
-        val_Renamed = Trim(val_Renamed)
-        If Trim(val_Renamed) = "" Then
+        value = Trim(value)
+        If Trim(value) = "" Then
             Return defval
         Else
             retval = 0
             decp = 0
-            For i = 1 To Len(val_Renamed)
-                digval = Mid(val_Renamed, i, 1)
+            For i = 1 To Len(value)
+                digval = Mid(value, i, 1)
                 If (digval = ".") Or (digval = ",") Then
                     decp = i
                 Else
@@ -131,12 +131,12 @@ DEFV:
 
     End Function
 
-    Function LunCStr(ByRef val_Renamed As String, ByRef defval As String) As String
+    Function LunCStr(ByRef value As String, ByRef defval As String) As String
         On Error GoTo DEFV
-        If Trim(val_Renamed) = "" Then
+        If Trim(value) = "" Then
             Return defval
         Else
-            Return val_Renamed
+            Return value
         End If
 
 DEFV:
@@ -177,15 +177,15 @@ DEFV:
 
     End Function
 
-    Sub LunSaveValue(ByRef app As String, ByRef section As String, ByRef key As String, ByRef val_Renamed As String)
+    Sub LunSaveValue(ByRef app As String, ByRef section As String, ByRef key As String, ByRef value As String)
 
         Dim l As String
         If section = "" Then
             l = "Software\Cyderia\GNS\" & app
-            SaveToRegHKCU(l, key, val_Renamed)
+            SaveToRegHKCU(l, key, value)
         Else
             l = "Software\Cyderia\GNS\" & app & "\" & section
-            SaveToRegHKCU(l, key, val_Renamed)
+            SaveToRegHKCU(l, key, value)
         End If
 
     End Sub
@@ -194,7 +194,7 @@ DEFV:
     ''' Needs exactly three dots and four nonempty parts, and returns 0 or -1. Parts convert in
     ''' order, so on failure earlier outputs may already be set. Values are not limited to 0 to 255.
     ''' </summary>
-    Function LunStrToIp(ByRef str_Renamed As String, ByRef a As Integer, ByRef b As Integer, ByRef c As Integer, ByRef d As Integer) As Integer
+    Function LunStrToIp(ByRef text As String, ByRef a As Integer, ByRef b As Integer, ByRef c As Integer, ByRef d As Integer) As Integer
         Dim tok(3) As String
         Dim i As Short
         Dim ttok As Short
@@ -202,16 +202,16 @@ DEFV:
 
         ttok = 0
         itt = 1
-        For i = 1 To Len(str_Renamed)
-            If (Mid(str_Renamed, i, 1) = ".") Then
+        For i = 1 To Len(text)
+            If (Mid(text, i, 1) = ".") Then
                 If (ttok = 3) Then Return -1
-                tok(ttok) = Mid(str_Renamed, itt, i - itt)
+                tok(ttok) = Mid(text, itt, i - itt)
                 If (Len(tok(ttok)) < 1) Then Return -1
                 ttok = ttok + 1
                 itt = i + 1
             End If
         Next i
-        tok(ttok) = Mid(str_Renamed, itt, i - itt)
+        tok(ttok) = Mid(text, itt, i - itt)
 
         If (Not (ttok = 3)) Then Return -1
 

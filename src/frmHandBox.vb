@@ -8,7 +8,7 @@ Public Class frmHandBox
     Inherits System.Windows.Forms.Form
 
     Private components As System.ComponentModel.IContainer
-    Public WithEvents timer_Renamed As System.Windows.Forms.Timer
+    Public WithEvents timer As System.Windows.Forms.Timer
     Friend WithEvents lblStatus As System.Windows.Forms.Label
     Friend WithEvents lblTimeout As System.Windows.Forms.Label
     Friend WithEvents lblRemote As System.Windows.Forms.Label
@@ -21,7 +21,7 @@ Public Class frmHandBox
 
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container
-        Me.timer_Renamed = New System.Windows.Forms.Timer(Me.components)
+        Me.timer = New System.Windows.Forms.Timer(Me.components)
         Me.lblStatus = New System.Windows.Forms.Label
         Me.lblTimeout = New System.Windows.Forms.Label
         Me.lblRemote = New System.Windows.Forms.Label
@@ -101,8 +101,8 @@ Public Class frmHandBox
         Me.Top = Math.Max(area.Top, Math.Min(Me.Top, area.Bottom - Me.Height))
     End Sub
 
-    Private Sub timer_Renamed_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles timer_Renamed.Tick
-        timer_tick()
+    Private Sub timer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles timer.Tick
+        Inicio.timer_tick()
     End Sub
 
     Private Sub cmdSetup_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdSetup.Click
