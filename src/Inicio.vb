@@ -50,8 +50,7 @@ Public Module Inicio
     ''' </summary>
     Public Sub UnhandledExceptionEventRaised(ByVal sender As Object, ByVal e As UnhandledExceptionEventArgs)
         If e.IsTerminating Then
-            Dim ex As Object = e.ExceptionObject
-            MsgBox(ex.ToString, Microsoft.VisualBasic.MsgBoxStyle.Critical, "Error - please contact Cyderia Astronomía")
+            MsgBox(e.ExceptionObject.ToString, Microsoft.VisualBasic.MsgBoxStyle.Critical, "Error - please contact Cyderia Astronomía")
         End If
     End Sub
 
@@ -129,13 +128,9 @@ Public Module Inicio
         trazaFromVB("g_timer creados")
         timer_count = 0
 
-        g_sLogFolder = CStr(5)
-
-        Dim ipdata As String
-        ipdata = LunGetValue(ID, "IPData", "LocalPort", "10099")
         ' LunCInt yields a Short, so a stored port above 32767, a blank value or non-numeric text
         ' falls back to 10099.
-        gLocalPort = LunCInt(ipdata, 10099)
+        gLocalPort = LunCInt(LunGetValue(ID, "IPData", "LocalPort", "10099"), 10099)
         g_sLogFolder = _
             LunGetValue(ID, "", "LogFolder", Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments))
         ' Any nonzero value turns on file logging in AddToLog.
@@ -366,11 +361,9 @@ Public Module Inicio
     Public Sub AddToLog(ByRef msg As String)
         If g_iLogEnabled Then
             Dim fn As Integer
-            Dim tst As Date
-            tst = Date.Now
             fn = FreeFile()
             FileOpen(fn, g_sLogFolder & "\" & "GNS.log", OpenMode.Append)
-            PrintLine(fn, tst.ToString + ": " + msg)
+            PrintLine(fn, Date.Now.ToString + ": " + msg)
             FileClose(fn)
         End If
     End Sub
