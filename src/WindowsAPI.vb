@@ -3,7 +3,7 @@ Option Explicit On
 Module WindowsAPI
 
     Declare Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As Integer
-    Declare Function FreeLibrary Lib "kernel32" Alias "FreeLibrary" (ByVal hLibModule As Integer) As Integer
+    Declare Function FreeLibrary Lib "kernel32" (ByVal hLibModule As Integer) As Integer
 
     ''' <summary>
     ''' Returns the library's handle, or -1 when it did not load.
